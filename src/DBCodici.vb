@@ -104,7 +104,7 @@ Public Class DBCodici
 
             End Try
             If Not elem Is Nothing Then
-                Dim lst As List(Of FENVIRIO.Elemento) = elem.Elementi.FindAll(Function(e) (e.Cod = codice))
+                Dim lst As List(Of Elemento) = elem.Elementi.FindAll(Function(e) (e.Cod = codice))
                 If Not lst Is Nothing AndAlso lst.Count > 0 Then
                     ' Both ends of the period are inclusive.
                     Dim trovato As Boolean = lst.Exists(Function(e) (DataControllo >= e.Dal And DataControllo <= e.Al))
@@ -118,5 +118,17 @@ Public Class DBCodici
         End Try
 
         Return result
+    End Function
+
+    ''' <summary>
+    ''' Returns the Descr of the entry with that code, in a table without ASCENDENTE, whose period
+    ''' covers the day (yyyy-MM-dd), or an empty string if the table, the code or such a period is
+    ''' not found.
+    ''' </summary>
+    Public Function DescrizioneCodice(ByVal TipoCodice As String, ByVal codice As String, ByVal Data As String) As String
+        Dim elem As Codice = Nothing
+        If Not Codici.TryGetValue(TipoCodice & "|", elem) Then Return ""
+        Dim trovato As Elemento = elem.Elementi.Find(Function(e) (e.Cod = codice And Data >= e.Dal And Data <= e.Al))
+        Return If(trovato Is Nothing, "", trovato.Descr)
     End Function
 End Class

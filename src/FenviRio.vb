@@ -1099,7 +1099,7 @@ Public Class FenviRio
             If sourceNode.SelectSingleNode(sourceElementName).InnerText <> nullReferenceValue Then
                 Dim pulito As String
                 pulito = PulisciValoreNodo(sourceNode.SelectSingleNode(sourceElementName).InnerText)
-                xmlNode = xmlNode + String.Format("<{0}>", elementName) + sourceNode.SelectSingleNode(sourceElementName).InnerText + String.Format("</{0}>", elementName)
+                xmlNode = xmlNode + String.Format("<{0}>", elementName) + pulito + String.Format("</{0}>", elementName)
             Else
                 xmlNode = xmlNode + String.Format("<{0}/>", elementName)
             End If

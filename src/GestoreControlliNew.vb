@@ -90,6 +90,10 @@ Public Class GestoreControlliNew
         Return cods.ValiditaCodiceNew(TipoCodice, codice, AnnoMese, attributo)
     End Function
 
+    Public Shared Function DescrizioneCodice(ByVal TipoCodice As String, ByVal codice As String, ByVal Data As String) As String
+        Return cods.DescrizioneCodice(TipoCodice, codice, Data)
+    End Function
+
     Public Shared Function CachedIdSettimanaByGG(pGiorno As Integer, pAnnoMese As String) As IdSettimanaByGG
         If idSettByGG.HasItem(pGiorno, pAnnoMese) Then
             Return idSettByGG.Item(pGiorno, pAnnoMese)
