@@ -77,17 +77,21 @@ Public Class GestoreControlli
         Return ValiditaCodice2("IMPONIBILE", Qual1, CSC(strCC)) = 0
     End Function
 
-    ' la CA e' valida nel mese di dal e in quello di al
+    ' il codice e' valido nel mese di dal e in quello di al
+    Private Function ValidoDalAl(tipoCodice As String, codice As String, Dal As Date, Al As Date, Optional attributo As String = "") As Boolean
+        Return ValiditaCodice(tipoCodice, codice, AnnoMese(Dal), attributo) = 0 AndAlso ValiditaCodice(tipoCodice, codice, AnnoMese(Al), attributo) = 0
+    End Function
+
     Public Function EsisteCA(ca As String, Dal As Date, Al As Date) As Boolean
-        Return ValiditaCodice("CA", ca, AnnoMese(Dal)) = 0 AndAlso ValiditaCodice("CA", ca, AnnoMese(Al)) = 0
+        Return ValidoDalAl("CA", ca, Dal, Al)
     End Function
 
     Public Function CompatibilitaCACA(ca As String, ca1 As String, Dal As Date, Al As Date) As Boolean
-        Return ValiditaCodice("CACA", ca1, AnnoMese(Dal), ca) = 0 AndAlso ValiditaCodice("CACA", ca1, AnnoMese(Al), ca) = 0
+        Return ValidoDalAl("CACA", ca1, Dal, Al, ca)
     End Function
 
     Public Function CompatibilitaCACSC(ca As String, csc As String, Dal As Date, Al As Date) As Boolean
-        Return ValiditaCodice("CACSC", ca, AnnoMese(Dal), csc) = 0 AndAlso ValiditaCodice("CACSC", ca, AnnoMese(Al), csc) = 0
+        Return ValidoDalAl("CACSC", ca, Dal, Al, csc)
     End Function
 
     ' il CSC e' presente in tabella in un periodo qualsiasi
