@@ -39,7 +39,7 @@ Public Class CodeProfiler
       Dim tmpFile As String = Path.Combine(Path.GetTempPath(), "CodeProfiler.dat")
 
       ' Prendi nome file se definito altrimenti temporaneo
-      _fileName = CStr(IIf(String.IsNullOrEmpty(_fileName), Path.GetTempFileName, _fileName))
+      _fileName = If(String.IsNullOrEmpty(_fileName), Path.GetTempFileName, _fileName)
 
       ' Ricorda file temporaneo creato
       File.WriteAllText(tmpFile, _fileName)
@@ -105,15 +105,17 @@ Public Class CodeProfiler
         splitTime = _calls(callStack).Split(";"c)
         calledTimes = Convert.ToInt32(splitTime(0))
         splitEndTime = splitTime(1).Split("|"c)
-        ' For "2;15.5|*5000000", calledTimes is 2, splitEndTime is {"15.5", "*5000000"}, and
-        ' Substring(1) drops the "*" before parsing the start ticks.
-        startTime = Convert.ToInt64(splitEndTime(1).Substring(1))
+        ' For "2;15.5|*5000000|*6000000", calledTimes is 2, splitEndTime is {"15.5", "*5000000",
+        ' "*6000000"}: the last start is the one of the method ending now (a recursive call ends
+        ' before its caller), and Substring(1) drops the "*" before parsing its ticks.
+        startTime = Convert.ToInt64(splitEndTime(splitEndTime.Length - 1).Substring(1))
 
-        ' Totale tempo esecuzione
+        ' Totale tempo esecuzione; gli altri avvii restano in sospeso
+        splitEndTime(0) = String.Format("{0}", Convert.ToDouble(splitEndTime(0) _
+                                                           ) + (New TimeSpan(endTime - startTime)).TotalMilliseconds)
         _calls(callStack) = String.Format("{0};{1}", _
                                           calledTimes + 1, _
-                                          Convert.ToDouble(splitEndTime(0) _
-                                                           ) + (New TimeSpan(endTime - startTime)).TotalMilliseconds)
+                                          String.Join("|", splitEndTime, 0, splitEndTime.Length - 1))
       End If
 
       processMemory = Process.GetCurrentProcess.WorkingSet64

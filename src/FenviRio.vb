@@ -539,14 +539,11 @@ Public Class FenviRio
                     sCa = (xmlNodo.SelectSingleNode("StringaCA").InnerText + "")
                     If sCa <> "" Then
 
-                        Dim startindex As Integer = 1
-                        ' StringaCA is read here as fixed-width two-character codes with no
-                        ' separator, e.g. "1A2B" gives 1A and 2B. The bound is Len/2 converted to
-                        ' Integer, so a trailing odd character yields a one-character piece. The
-                        ' length check below drops that piece.
-                        For i As Integer = 1 To Len(Trim(sCa)) / 2
+                        ' StringaCA holds the codes separated by commas, as the other nodes read
+                        ' it, e.g. "1A,2B" gives 1A and 2B.
+                        For Each caCodice As String In Split(sCa, ",")
                             caTemp = ""
-                            caTemp = Mid(sCa, startindex, 2).Trim().ToUpper()
+                            caTemp = caCodice.Trim().ToUpper()
 
                             ' la CA viene aggiunta solo se composta da un numero seguito da una lettera
                             If (caTemp.Length = 2) Then
@@ -562,8 +559,6 @@ Public Class FenviRio
                                     StringaPConn = StringaPConn & "<CA>" & caTemp & "</CA>"
                                 End If
                             End If
-
-                            startindex = startindex + 2
                         Next
                     End If
 
@@ -1348,7 +1343,7 @@ Public Class FenviRio
 
         ' formatta la data corrente
 
-        Data = oggi.Year.ToString + "-" + oggi.Month.ToString + "-" + oggi.Day.ToString + "T" + oggi.Hour.ToString + ":" + oggi.Minute.ToString + ":" + oggi.Second.ToString
+        Data = oggi.ToString("s")
 
         CodeProfiler.Prof_EndMethod("")
         Return Data
@@ -1597,9 +1592,8 @@ Public Class FenviRio
             StringaCodUffQD = m_GC.StringaCodUffQD(cod, Dal)
 
         Catch ex As Exception
-            ' Returns Nothing and skips the end-of-method profiling call, unlike the other
-            ' lookups, which re-raise the error.
-            Return Nothing
+            StringaCodUffQD = ""
+            Err.Raise(Err.Number, Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
         End Try
         CodeProfiler.Prof_EndMethod(String.Format("cod={0} AnnoMese={1}", cod, AnnoMese))
 

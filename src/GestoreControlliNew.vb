@@ -12,6 +12,8 @@ Public Class GestoreControlliNew
     Private Shared idSettByGG As DBIdSettimanaByGG
     Private Shared settMese As DBSettimanaMese
     Private Shared alternativeBasePath As String
+    ' le cache delle settimane sono condivise tra le richieste concorrenti
+    Private Shared ReadOnly bloccoCache As New Object
 
     Public Shared Sub Init()
         LoadCodici(String.Empty)
@@ -34,8 +36,8 @@ Public Class GestoreControlliNew
     End Sub
 
     ''' <summary>
-    ''' Any error is swallowed and False is returned, which Init ignores. The week caches are
-    ''' rebuilt only after the XML loads.
+    ''' Any error is raised again to the caller of Init. The week caches are rebuilt only after
+    ''' the XML loads.
     ''' </summary>
     Private Shared Function LoadCodici(basePath As String) As Boolean
         Dim result As Boolean = False
@@ -81,7 +83,7 @@ Public Class GestoreControlliNew
 
             result = True
         Catch ex As Exception
-
+            Err.Raise(Err.Number, Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
         End Try
         Return result
     End Function
@@ -95,16 +97,20 @@ Public Class GestoreControlliNew
     End Function
 
     Public Shared Function CachedIdSettimanaByGG(pGiorno As Integer, pAnnoMese As String) As IdSettimanaByGG
-        If idSettByGG.HasItem(pGiorno, pAnnoMese) Then
-            Return idSettByGG.Item(pGiorno, pAnnoMese)
-        End If
-        Return idSettByGG.AddItemAndReturnIt(New IdSettimanaByGG(pGiorno, pAnnoMese))
+        SyncLock bloccoCache
+            If idSettByGG.HasItem(pGiorno, pAnnoMese) Then
+                Return idSettByGG.Item(pGiorno, pAnnoMese)
+            End If
+            Return idSettByGG.AddItemAndReturnIt(New IdSettimanaByGG(pGiorno, pAnnoMese))
+        End SyncLock
     End Function
     Public Shared Function CachedSettimanaMese(IdSettimana As Integer, AnnoMese As String) As SettimanaMese
-        If settMese.HasItem(IdSettimana, AnnoMese) Then
-            Return settMese.Item(IdSettimana, AnnoMese)
-        End If
-        Return settMese.AddItemAndReturnIt(New SettimanaMese(IdSettimana, AnnoMese))
+        SyncLock bloccoCache
+            If settMese.HasItem(IdSettimana, AnnoMese) Then
+                Return settMese.Item(IdSettimana, AnnoMese)
+            End If
+            Return settMese.AddItemAndReturnIt(New SettimanaMese(IdSettimana, AnnoMese))
+        End SyncLock
     End Function
 
     ''' <summary>

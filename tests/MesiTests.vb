@@ -13,7 +13,7 @@ Public Class MesiTests
         Assert.Equal(3, fr.MeseDenuncia("2014-03"))
         Assert.Equal(20140315, fr.AnnoMeseGiorno("2014-03-15"))
         Assert.Equal(1403, fr.AnnoMeseGiorno("2014-03"))
-        Assert.StartsWith(Now.Year & "-" & Now.Month & "-" & Now.Day & "T", fr.DataOra())
+        Assert.Matches("^" & Now.ToString("yyyy-MM-dd") & "T\d{2}:\d{2}:\d{2}$", fr.DataOra())
     End Sub
 
     <Fact>

@@ -16,7 +16,7 @@ Public Class NodiTests
                      fr.NodoCC("1234567890", "2014-03").OuterXml)
         Assert.Equal("<CaratteristicheContributive><CSC>11101</CSC><CA>1A</CA><CA>2B</CA></CaratteristicheContributive>",
                      fr.NodoEMensCCNew("1234567890", "2014-03").OuterXml)
-        Assert.Equal("<CaratteristicheContributive><PRE>S</PRE><CSC>11101</CSC><CA>1A</CA><ISTAT>058091</ISTAT><SedeComp>1203</SedeComp></CaratteristicheContributive>",
+        Assert.Equal("<CaratteristicheContributive><PRE>S</PRE><CSC>11101</CSC><CA>1A</CA><CA>2B</CA><ISTAT>058091</ISTAT><SedeComp>1203</SedeComp></CaratteristicheContributive>",
                      fr.NodoUniEMensCC("1234567890", "2014-03").OuterXml)
         Dim nodo As Xml.XmlNode = fr.NodoUniEMensCCNew("1234567890", "2014-03")
         Assert.Equal("7000", nodo("SedeComp").InnerText)
@@ -39,7 +39,7 @@ Public Class NodiTests
     End Sub
 
     <Fact>
-    Public Sub UniEMensCCLeggeCAaDueCaratteri()
+    Public Sub UniEMensCCTieneSoloCANumeroLettera()
         Dim nodo As Xml.XmlNode = fr.NodoUniEMensCC("1234567890", "2014-05")
         Assert.Equal({"1A", "2B"}, From n As Xml.XmlNode In nodo.SelectNodes("CA") Select n.InnerText)
     End Sub

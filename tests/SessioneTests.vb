@@ -27,10 +27,10 @@ Public Class SessioneTests
     <Fact>
     Public Sub SenzaPercorsoLeTabelleSonoNellaCartellaDellApplicazione()
         Try
-            FenviRio.ImpostaPercorsoAlternativo(Nothing)
+            ' nella cartella dell'applicazione non ci sono tabelle: Codici.xml mancante e' un errore
+            Assert.ThrowsAny(Of IOException)(Sub() FenviRio.ImpostaPercorsoAlternativo(Nothing))
             Using fr As New FenviRio
                 Assert.False(fr.NodoCC("1234567890", "2014-03").HasChildNodes)
-                Assert.Equal(9, fr.ValiditaCodice("CA", "1A", "201403"))
             End Using
         Finally
             FenviRio.ImpostaPercorsoAlternativo(Tabelle.Cartella)
@@ -47,11 +47,20 @@ Public Class SessioneTests
             fr.SettimaneDelMese("2014-03")
             fr.AnnoMese("2014-03")
         End Using
+        Ricorsivo(2)
         Assert.Equal(file, CodeProfiler.Prof_End())
         Dim righe As String() = IO.File.ReadAllLines(file)
-        Assert.Equal(2, righe.Length)
+        Assert.Equal(3, righe.Length)
         Assert.Contains(righe, Function(r) r.StartsWith("SettimaneDelMese;2;", StringComparison.OrdinalIgnoreCase))
         Assert.Contains(righe, Function(r) r.StartsWith("AnnoMese;1;", StringComparison.OrdinalIgnoreCase))
+        ' ogni chiamata ricorsiva e' contata e nessun avvio resta in sospeso
+        Assert.Contains(righe, Function(r) r.StartsWith("Ricorsivo;3;", StringComparison.OrdinalIgnoreCase) AndAlso Not r.Contains("|"))
+    End Sub
+
+    Private Sub Ricorsivo(livello As Integer)
+        CodeProfiler.Prof_StartMethod()
+        If livello > 0 Then Ricorsivo(livello - 1)
+        CodeProfiler.Prof_EndMethod("")
     End Sub
 
     <Fact>

@@ -14,6 +14,19 @@ Public Class SettimaneTests
     End Sub
 
     <Fact>
+    Public Sub SettimaneConRichiesteConcorrenti()
+        ' le cache condivise riempite da piu' thread insieme tornano quanto calcolato senza cache
+        Dim giorni As String() = Enumerable.Range(0, 5000).Select(Function(i) New Date(2000, 1, 1).AddDays(i).ToString("yyyyMMdd")).ToArray()
+        Dim settimane(giorni.Length - 1) As Integer
+        Threading.Tasks.Parallel.For(0, giorni.Length, Sub(i) settimane(i) = fr.GetSettimanabyGiornoNew(giorni(i)))
+        Assert.Equal(giorni.Select(Function(g) fr.GetSettimanabyGiorno(g)), settimane)
+        Dim mesi As String() = giorni.Select(Function(g) Left(g, 6)).Distinct().ToArray()
+        Dim nelMese(mesi.Length * 53 - 1) As Boolean
+        Threading.Tasks.Parallel.For(0, nelMese.Length, Sub(i) nelMese(i) = fr.SettimanaMeseNew(i Mod 53 + 1, mesi(i \ 53)))
+        Assert.Equal(Enumerable.Range(0, nelMese.Length).Select(Function(i) fr.SettimanaMese(i Mod 53 + 1, mesi(i \ 53))), nelMese)
+    End Sub
+
+    <Fact>
     Public Sub SettimanaTraDicembreEGennaio()
         Assert.Equal(52, fr.GetSettimanabyGiorno("20141227"))
         Assert.Equal(1, fr.GetSettimanabyGiorno("20141228"))

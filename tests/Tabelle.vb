@@ -72,7 +72,7 @@ Public Module Tabelle
         Salva(cartella, "CarContr", <CarContr>
                                         <%= Posizione("2014-03", "1A,2B", "0") %>
                                         <%= Posizione("2014-04", "1A", "2") %>
-                                        <%= Posizione("2014-05", "1aX12B3", "1") %>
+                                        <%= Posizione("2014-05", "1a, X1,2B,3,12C", "1") %>
                                     </CarContr>)
         Salva(cartella, "CarContr_Enpals", <CarContr_Enpals>
                                                <PosSportSpet>
