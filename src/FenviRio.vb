@@ -258,7 +258,7 @@ Public Class FenviRio
 
         Dim StringaPConn As String
 
-        Dim scsc As String, sDataIniz As String, sDataAttiv As String
+        Dim sCa As String, sDataIniz As String, sDataAttiv As String
         Dim inz As Integer
 
         Dim filterCC As String
@@ -298,19 +298,19 @@ Public Class FenviRio
                     Try
                         ' A missing StringaCA element makes SelectSingleNode return Nothing. The
                         ' resulting exception is caught, so the CA list is simply empty.
-                        scsc = String.Concat(xmlNodo.SelectSingleNode("StringaCA").InnerText.Trim(), "")
+                        sCa = String.Concat(xmlNodo.SelectSingleNode("StringaCA").InnerText.Trim(), "")
                     Catch
-                        scsc = ""
+                        sCa = ""
                     End Try
 
-                    If scsc.Trim() <> "" Then
-                        Dim arCsc() As String
+                    If sCa.Trim() <> "" Then
+                        Dim arCa() As String
                         ' elaborazione dell'array di caratteristiche contributive
-                        arCsc = Split(scsc, ",")
+                        arCa = Split(sCa, ",")
 
                         ' elaborazione nodi
-                        For inz = 0 To arCsc.Length - 1
-                            StringaPConn = StringaPConn & "<CA>" & arCsc(inz) & "</CA>"
+                        For inz = 0 To arCa.Length - 1
+                            StringaPConn = StringaPConn & "<CA>" & arCa(inz) & "</CA>"
                         Next
                     End If
 
