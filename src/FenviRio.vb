@@ -491,8 +491,8 @@ Public Class FenviRio
         Dim xnPosContr As XmlNode
 
         Dim StringaPConn As String
-        Dim ISTATComp_Str As String
-        Dim ISTATcomp_num As Integer
+        Dim SedeComp_Str As String
+        Dim SedeZonale_num As Integer
         Dim sCa As String = ""
         Dim caTemp As String
         Dim bval As Boolean, bnum As Boolean
@@ -566,12 +566,12 @@ Public Class FenviRio
                     StringaPConn = StringaPConn + "<ISTAT>" + xmlNodo.SelectSingleNode("ISTAT").InnerText + "</ISTAT>"
 
                     ' Sede competente (inps sede 6 caratteri)
-                    ISTATcomp_num = xmlNodo.SelectSingleNode("SedeZonale").InnerText
+                    SedeZonale_num = xmlNodo.SelectSingleNode("SedeZonale").InnerText
                     ' The first two characters of Matr are followed by SedeZonale formatted to at
                     ' least two digits. For example, Matr starting "12" with SedeZonale 3 gives
                     ' "1203". SedeZonale must be numeric, or the assignment to an Integer throws.
-                    ISTATComp_Str = Mid(Matr, 1, 2) + Format(ISTATcomp_num, "00")
-                    StringaPConn = StringaPConn + "<SedeComp>" + ISTATComp_Str + "</SedeComp>"
+                    SedeComp_Str = Mid(Matr, 1, 2) + Format(SedeZonale_num, "00")
+                    StringaPConn = StringaPConn + "<SedeComp>" + SedeComp_Str + "</SedeComp>"
 
                     ' end
                     xmlNodoCC.InnerXml = StringaPConn
