@@ -462,7 +462,7 @@ Public Class FenviRio
         Dim strPath As String = If(String.IsNullOrEmpty(_percorsoAlternativo), AppDomain.CurrentDomain.BaseDirectory, _percorsoAlternativo)
         Dim dirFilePosContr As String = IO.Path.Combine(strPath, "CarContr_Enpals")
         Dim filePosContr As String = IO.Path.Combine(dirFilePosContr, "CarContr_Enpals.xml")
-        Dim xnPosAzenda As XmlNode = Nothing
+        Dim xnPosSportSpet As XmlNode = Nothing
         If File.Exists(filePosContr) Then
             Dim xmlCarContrEnpals As New XmlDocument()
             xmlCarContrEnpals.Load(filePosContr)
@@ -473,10 +473,10 @@ Public Class FenviRio
             filterCC = String.Format("//PosSportSpet[CodiceGruppo={0} and NumeroAttivita={1} and Periodo={2}]", LetteraleXPath(CodiceGruppo), LetteraleXPath(NumeroAttivita), LetteraleXPath(AnnoMese))
 
             ' ricerca nodo
-            xnPosAzenda = xmlCarContrEnpals.SelectSingleNode(filterCC)
+            xnPosSportSpet = xmlCarContrEnpals.SelectSingleNode(filterCC)
         End If
 
-        Return xnPosAzenda
+        Return xnPosSportSpet
 
     End Function
 
@@ -618,7 +618,7 @@ Public Class FenviRio
             Dim strPath As String = If(String.IsNullOrEmpty(_percorsoAlternativo), AppDomain.CurrentDomain.BaseDirectory, _percorsoAlternativo)
             Dim dirFilePosContr As String = IO.Path.Combine(strPath, "CarContr")
             Dim filePosContr As String = IO.Path.Combine(dirFilePosContr, "CarContr.xml")
-            Dim tmp_arr() As String
+            Dim UO_LIST() As String
 
 
             If System.IO.File.Exists(filePosContr) Then
@@ -681,9 +681,9 @@ Public Class FenviRio
                     End Try
 
                     If ridistr.Trim() <> "" Then
-                        tmp_arr = Split(ridistr, ",")
-                        For inz2 = 0 To tmp_arr.Length - 1
-                            StringaPConn = StringaPConn + "<UO>" + tmp_arr(inz2) + "</UO>"
+                        UO_LIST = Split(ridistr, ",")
+                        For inz2 = 0 To UO_LIST.Length - 1
+                            StringaPConn = StringaPConn + "<UO>" + UO_LIST(inz2) + "</UO>"
                         Next
                     End If
 
