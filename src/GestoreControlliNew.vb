@@ -57,14 +57,14 @@ Public Class GestoreControlliNew
             ' to the configuration lookup.
             alternativeBasePath = basePath
             doc.Load(ResolveFileUrl("ValoriCodificati", "Controlli\XML\Codici.xml"))
-            Dim x As System.Xml.XmlNodeList = doc.SelectNodes("//CODICI")
+            Dim nodiCodici As System.Xml.XmlNodeList = doc.SelectNodes("//CODICI")
             ' Zero or several CODICI elements leave the table empty, so every code check returns
             ' 9.
-            If x.Count = 1 Then
-                Dim n As System.Xml.XmlNode = x(0)
-                For Each N2 As System.Xml.XmlNode In n.ChildNodes
-                    If N2.NodeType = Xml.XmlNodeType.Element Then
-                        cods.AddCodice(New Codice(N2))
+            If nodiCodici.Count = 1 Then
+                Dim nodoCodici As System.Xml.XmlNode = nodiCodici(0)
+                For Each nodoTabella As System.Xml.XmlNode In nodoCodici.ChildNodes
+                    If nodoTabella.NodeType = Xml.XmlNodeType.Element Then
+                        cods.AddCodice(New Codice(nodoTabella))
                     End If
                 Next
             End If
