@@ -298,7 +298,7 @@ Public Class FenviRio
                     Try
                         ' A missing StringaCA element makes SelectSingleNode return Nothing. The
                         ' resulting exception is caught, so the CA list is simply empty.
-                        sCa = String.Concat(xmlNodo.SelectSingleNode("StringaCA").InnerText.Trim(), "")
+                        sCa = xmlNodo.SelectSingleNode("StringaCA").InnerText.Trim()
                     Catch
                         sCa = ""
                     End Try
@@ -536,7 +536,7 @@ Public Class FenviRio
                     StringaPConn = StringaPConn & "<CSC>" & xmlNodo.SelectSingleNode("CSC").InnerText & "</CSC>"
 
                     ' CA
-                    sCa = (xmlNodo.SelectSingleNode("StringaCA").InnerText + "")
+                    sCa = xmlNodo.SelectSingleNode("StringaCA").InnerText
                     If sCa <> "" Then
 
                         ' StringaCA holds the codes separated by commas, as the other nodes read
@@ -652,7 +652,7 @@ Public Class FenviRio
                     ' CA
 
                     Try
-                        sCa = String.Concat(xmlNodo.SelectSingleNode("StringaCA").InnerText.Trim(), "")
+                        sCa = xmlNodo.SelectSingleNode("StringaCA").InnerText.Trim()
                     Catch
                         sCa = ""
                     End Try
@@ -675,7 +675,7 @@ Public Class FenviRio
                     ' Unità Organizzativa
                     Dim ridistr As String = ""
                     Try
-                        ridistr = String.Concat(xmlNodo.SelectSingleNode("RaccUL").InnerText.Trim(), "")
+                        ridistr = xmlNodo.SelectSingleNode("RaccUL").InnerText.Trim()
                     Catch
                         ridistr = ""
                     End Try
@@ -755,7 +755,7 @@ Public Class FenviRio
                     ' Unità Produttive
                     Dim unitproduttive As String = ""
                     Try
-                        unitproduttive = String.Concat(xmlNodo.SelectSingleNode("UnitaProduttive").InnerText.Trim(), "")
+                        unitproduttive = xmlNodo.SelectSingleNode("UnitaProduttive").InnerText.Trim()
                     Catch
                         unitproduttive = ""
                     End Try
@@ -1210,10 +1210,10 @@ Public Class FenviRio
                 ' items, so the list must have an even number of entries after FixInput, or
                 ' lista(i + 1) is out of range.
                 For i As Integer = 0 To lista.Length - 1 Step 2
-                    xmlNode = xmlNode + String.Format("<AzCod>")
+                    xmlNode = xmlNode + "<AzCod>"
                     xmlNode = xmlNode + String.Format("<CidaCod>{0}</CidaCod>", lista(i + 1))
                     xmlNode = xmlNode + String.Format("<CFCod>{0}</CFCod>", lista(i))
-                    xmlNode = xmlNode + String.Format("</AzCod>")
+                    xmlNode = xmlNode + "</AzCod>"
                 Next
             End If
         End If
@@ -1783,7 +1783,7 @@ Public Class FenviRio
                     ' CA
 
                     Try
-                        sCa = String.Concat(xmlNodo.SelectSingleNode("StringaCA").InnerText.Trim(), "")
+                        sCa = xmlNodo.SelectSingleNode("StringaCA").InnerText.Trim()
                     Catch
                         sCa = ""
                     End Try
