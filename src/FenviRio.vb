@@ -1054,15 +1054,13 @@ Public Class FenviRio
         If sourceElementName Is Nothing Then
             sourceElementName = elementName
         End If
-        Dim xmlSource As XmlNode = sourceNode
         Dim pulito As String
-        If (xmlSource.SelectSingleNode(sourceElementName) IsNot Nothing) Then
-            pulito = PulisciValoreNodo(xmlSource.SelectSingleNode(sourceElementName).InnerText)
+        If (sourceNode.SelectSingleNode(sourceElementName) IsNot Nothing) Then
+            pulito = PulisciValoreNodo(sourceNode.SelectSingleNode(sourceElementName).InnerText)
             xmlNode = xmlNode + String.Format("<{0}>", elementName) + pulito + String.Format("</{0}>", elementName)
         Else
             xmlNode = xmlNode + String.Format("<{0}/>", elementName)
         End If
-        xmlSource = Nothing
         Return xmlNode
     End Function
 
@@ -1197,12 +1195,11 @@ Public Class FenviRio
     End Function
 
     Private Function NodoUniEMensCCPosAgriListaCIDACod(sourceNode As XmlNode) As String
-        Dim xmlSource As XmlNode = sourceNode
         Dim listaCIDACodNodeName As String = "ListaCIDACod"
         Dim xmlNode As String = String.Empty
         xmlNode = "<ListaAzCod>"
-        If (xmlSource.SelectSingleNode(listaCIDACodNodeName) IsNot Nothing) Then
-            Dim listaCIDACod As String = xmlSource.SelectSingleNode(listaCIDACodNodeName).InnerText
+        If (sourceNode.SelectSingleNode(listaCIDACodNodeName) IsNot Nothing) Then
+            Dim listaCIDACod As String = sourceNode.SelectSingleNode(listaCIDACodNodeName).InnerText
             listaCIDACod = FixInput(listaCIDACod)
             If Not String.IsNullOrEmpty(listaCIDACod) Then
                 Dim lista() As String = listaCIDACod.Split(",")
@@ -1217,7 +1214,6 @@ Public Class FenviRio
                 Next
             End If
         End If
-        xmlSource = Nothing
         xmlNode = xmlNode + "</ListaAzCod>"
         ' When no pair is written, an empty string is returned rather than an empty ListaAzCod
         ' element, so the element is omitted from the output altogether.
@@ -1225,12 +1221,11 @@ Public Class FenviRio
     End Function
 
     Private Function NodoUniEMensCCPosAgriListaCodAg(sourceNode As XmlNode) As String
-        Dim xmlSource As XmlNode = sourceNode
         Dim listaCodAgNodeName As String = "ListaCodAg"
         Dim xmlNode As String = String.Empty
         xmlNode = "<ListaCodAg>"
-        If (xmlSource.SelectSingleNode(listaCodAgNodeName) IsNot Nothing) Then
-            Dim listaCodAg As String = xmlSource.SelectSingleNode(listaCodAgNodeName).InnerText
+        If (sourceNode.SelectSingleNode(listaCodAgNodeName) IsNot Nothing) Then
+            Dim listaCodAg As String = sourceNode.SelectSingleNode(listaCodAgNodeName).InnerText
             listaCodAg = FixInput(listaCodAg)
             If Not String.IsNullOrEmpty(listaCodAg) Then
                 Dim lista() As String = listaCodAg.Split(",")
@@ -1239,7 +1234,6 @@ Public Class FenviRio
                 Next
             End If
         End If
-        xmlSource = Nothing
         xmlNode = xmlNode + "</ListaCodAg>"
         ' As with ListaAzCod, an empty list produces no ListaCodAg element at all rather than an
         ' empty one.
